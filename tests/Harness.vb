@@ -19,6 +19,7 @@ Module Harness
 
     ' Empties HOME, where the settings are kept (tests.runsettings points it at a temporary folder), before the first is read.
     Sub New()
+        Assert.EndsWith("/antclub-tests-home", Environ("HOME")) ' never a user's own HOME
         If Directory.Exists(Environ("HOME")) Then Directory.Delete(Environ("HOME"), True)
         Directory.CreateDirectory(Environ("HOME"))
     End Sub
