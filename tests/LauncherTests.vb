@@ -5,7 +5,6 @@ Imports System.IO
 Public Class LauncherTests
     Const NewUpdate = "INSERT INTO lanrania_com_ant.tech_update_aplicacion (upapp_id, techlic_codigo) VALUES (@p0, @p1)"
     Const NewFile = "INSERT INTO lanrania_com_ant.tech_update_aplicacion_archivo (upapp_id, upappa_descripcion, upappa_nombre_archivo, upappa_url_descarga) VALUES (@p0, @p1, @p2, @p3)"
-    Const TryLater = "Intente descargar la actualización más tarde."
 
     <Fact>
     Sub StartOnAMachineNotActivatedShowsTheMessageAndEnds()
@@ -103,7 +102,7 @@ Public Class LauncherTests
         Sql(db, NewUpdate, "6", "0008")
         Dim run As New Launch(db, "ANTCLUB0008", "5", {"Analizador", "btnIniciar_Click"}, Function(form) Not Downloading(form))
         Assert.Empty(run.Shown)
-        Assert.Equal(TryLater, run.Form.Controls("txtInfo").Text)
+        Assert.Equal("Intente descargar la actualización más tarde.", run.Form.Controls("txtInfo").Text)
         Assert.False(run.Form.Controls("btnIniciar").Enabled)
     End Sub
 
