@@ -18,7 +18,6 @@ Public Class frmLaucher
 
 
     Private Sub frmLaucher_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        Control.CheckForIllegalCrossThreadCalls = False
         lblVer.Text = "1.0"
         Dim strTempKey As Integer = 0
         Dim strKey As String = "ANTCLUB"
@@ -99,8 +98,10 @@ Public Class frmLaucher
 
     Private Sub bgwDescarga_DoWork(sender As System.Object, e As System.ComponentModel.DoWorkEventArgs) Handles bgwDescarga.DoWork
         'Vemos si hay conexión
-        txtInfo.Text = ""
-        pbLaun.Visible = True
+        Me.Invoke(New MethodInvoker(Sub()
+                                        txtInfo.Text = ""
+                                        pbLaun.Visible = True
+                                    End Sub))
         Dim sqlConn As SqlConnection = DbConn()
         If Not sqlConn Is Nothing Then
             Dim cmdTot As New SqlCommand
@@ -115,27 +116,31 @@ Public Class frmLaucher
             Try
                 nTotalArchivos = cmdTot.ExecuteScalar
                 If nTotalArchivos = 0 Then
-                    txtInfo.Text = "Intente descargar la actualización más tarde."
-                    btnIniciar.Enabled = False
-                    btnTarde.Select()
-                    btnTarde.Focus()
+                    Me.Invoke(New MethodInvoker(Sub()
+                                                    txtInfo.Text = "Intente descargar la actualización más tarde."
+                                                    btnIniciar.Enabled = False
+                                                    btnTarde.Select()
+                                                    btnTarde.Focus()
+                                                End Sub))
                     Exit Sub
                 End If
             Catch ex As Exception
                 sqlConn.Close()
-                MessageBox.Show("Ocurrio el siguiente Error" & ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                Me.Invoke(New MethodInvoker(Sub() MessageBox.Show("Ocurrio el siguiente Error" & ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)))
                 Exit Sub
             End Try
 
-            pbLaun.Maximum = nTotalArchivos
+            Me.Invoke(New MethodInvoker(Sub() pbLaun.Maximum = nTotalArchivos))
             strsql = "Select * FROM lanrania_com_ant.tech_update_aplicacion_archivo WHERE upapp_id = @upapp_id"
             cmdTot.CommandText = strsql
             drf = cmdTot.ExecuteReader()
-            pbLaun.Value = 0
+            Me.Invoke(New MethodInvoker(Sub() pbLaun.Value = 0))
             Dim readByte As Integer = 0
             While drf.Read
-                pbLaun.Value = pbLaun.Value + 1
-                txtInfo.Text = txtInfo.Text & vbCrLf & drf("upappa_descripcion")
+                Me.Invoke(New MethodInvoker(Sub()
+                                                pbLaun.Value = pbLaun.Value + 1
+                                                txtInfo.Text = txtInfo.Text & vbCrLf & drf("upappa_descripcion")
+                                            End Sub))
                 strNombreArchivo = drf("upappa_nombre_archivo")
                 strRuta = drf("upappa_url_descarga")
                 Dim req As System.Net.HttpWebRequest
@@ -147,13 +152,15 @@ Public Class frmLaucher
                     response = DirectCast(req.GetResponse(), System.Net.HttpWebResponse)
                 Catch ex As Exception
                     sqlConn.Close()
-                    txtInfo.Text = "Error al descargar archivos, intente más tarde."
-                    btnIniciar.Enabled = False
-                    btnTarde.Select()
-                    btnTarde.Focus()
-                    pbLaun.Visible = False
-                    MessageBox.Show("An Error occurred While downloading file. Possible causes:" & vbCrLf & "1) File doesn't exist" & vbCrLf & _
-                                    "2) Remote server error", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    Me.Invoke(New MethodInvoker(Sub()
+                                                    txtInfo.Text = "Error al descargar archivos, intente más tarde."
+                                                    btnIniciar.Enabled = False
+                                                    btnTarde.Select()
+                                                    btnTarde.Focus()
+                                                    pbLaun.Visible = False
+                                                    MessageBox.Show("An Error occurred While downloading file. Possible causes:" & vbCrLf & "1) File doesn't exist" & vbCrLf & _
+                                                                    "2) Remote server error", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                                                End Sub))
                     Exit Sub
                 End Try
                 'Vemos si el directorio Existe
@@ -162,12 +169,14 @@ Public Class frmLaucher
                         Directory.CreateDirectory(System.Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) + "\VELVERO Technology Company\ANTCLUB\Update\")
                     Catch ex As Exception
                         sqlConn.Close()
-                        MessageBox.Show("Ocurrio el siguiente Error: " & ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
-                        txtInfo.Text = "Intente descargar la actualización más tarde."
-                        btnIniciar.Enabled = False
-                        btnTarde.Select()
-                        btnTarde.Focus()
-                        pbLaun.Visible = False
+                        Me.Invoke(New MethodInvoker(Sub()
+                                                        MessageBox.Show("Ocurrio el siguiente Error: " & ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                                                        txtInfo.Text = "Intente descargar la actualización más tarde."
+                                                        btnIniciar.Enabled = False
+                                                        btnTarde.Select()
+                                                        btnTarde.Focus()
+                                                        pbLaun.Visible = False
+                                                    End Sub))
                         Exit Sub
                     End Try
                 End If
@@ -271,17 +280,17 @@ Public Class frmLaucher
             Try
                 sqlConn.Open()
             Catch sqlError As SqlClient.SqlException
-                MessageBox.Show("No se puede conectar a la base de datos debido a la siguiente causa: " & sqlError.Message, _
+                Me.Invoke(New MethodInvoker(Sub() MessageBox.Show("No se puede conectar a la base de datos debido a la siguiente causa: " & sqlError.Message, _
                         "Error de conexión", _
-                        MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        MessageBoxButtons.OK, MessageBoxIcon.Error)))
                 Return Nothing
             End Try
 
             Return sqlConn
         Else
-            MessageBox.Show("Imposible conectarse a la base de datos", _
+            Me.Invoke(New MethodInvoker(Sub() MessageBox.Show("Imposible conectarse a la base de datos", _
             "Error de conexión", _
-            MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MessageBoxButtons.OK, MessageBoxIcon.Error)))
             Return Nothing
         End If
     End Function

@@ -89,8 +89,9 @@ Module Harness
         End Sub
 
         Private Sub Run(connection As String, keyName As String, version As String)
-            Control.CheckForIllegalCrossThreadCalls = False
+            Control.CheckForIllegalCrossThreadCalls = True ' the window may be touched from its own thread alone
             Form = New frmLaucher
+            Form.Handle.ToString() ' the window as shown, without the Load that showing it runs
             GetType(frmLaucher).GetField("strConexion", Hidden).SetValue(Form, connection)
             GetType(frmLaucher).GetField("strKeyNombre", Hidden).SetValue(Form, keyName)
             GetType(frmLaucher).GetField("version", Hidden).SetValue(Form, version)
