@@ -116,6 +116,7 @@ Public Class frmLaucher
             Try
                 nTotalArchivos = cmdTot.ExecuteScalar
                 If nTotalArchivos = 0 Then
+                    sqlConn.Close()
                     Me.Invoke(New MethodInvoker(Sub()
                                                     txtInfo.Text = "Intente descargar la actualización más tarde."
                                                     btnIniciar.Enabled = False
