@@ -271,6 +271,9 @@ Public Class frmLaucher
                 End Try
             End Try
             Application.Exit()
+        ElseIf Not e.Error Is Nothing Then
+            MessageBox.Show("Ocurrio el siguiente Error: " & e.Error.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            pbLaun.Visible = False
         End If
     End Sub
 #Region "Conexion"
