@@ -29,7 +29,7 @@ Public Class frmLaucher
         End If
 
         Try
-            Dim strCadenaConexion As String = GetPageHTML("http://www.lanrania.example/antclub/conex.html")
+            Dim strCadenaConexion As String = GetPageHTML("https://www.lanrania.example/antclub/conex.html")
             Dim nLenConexion As Integer = InStr(strCadenaConexion, "</p>") - InStr(strCadenaConexion, "<p>") - 3
             strConexion = Mid(strCadenaConexion, InStr(strCadenaConexion, "<p>") + 3, nLenConexion)
             strKeyNombre = Mid(strCadenaConexion, InStr(strCadenaConexion, "</p>") + 4)
