@@ -315,7 +315,7 @@ Public Class frmLaucher
 #End Region
 
     Private Sub btnIniciar_Click(sender As System.Object, e As EventArgs) Handles btnIniciar.Click
-        bgwDescarga.RunWorkerAsync()
+        If Not bgwDescarga.IsBusy Then bgwDescarga.RunWorkerAsync()
     End Sub
 
     Private Sub btnTarde_Click(sender As System.Object, e As EventArgs) Handles btnTarde.Click

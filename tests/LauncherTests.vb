@@ -59,7 +59,8 @@ Public Class LauncherTests
         Sql(db, NewUpdate, "6", "0005")
         Sql(db, NewFile, "6", "Configuración", "a.zip", web & "a.zip")
         Sql(db, NewFile, "6", "Léame", "b.zip", web & "b.zip")
-        Dim run As New Launch(db, "ANTCLUB0005", "5", {"Analizador", "btnIniciar_Click"})
+        ' ACTUALIZAR is clicked twice: the second click comes during the download and starts nothing.
+        Dim run As New Launch(db, "ANTCLUB0005", "5", {"Analizador", "btnIniciar_Click", "btnIniciar_Click"})
         Assert.True(run.Ended)
         Assert.Empty(run.Shown)
         Assert.Equal(vbCrLf & "Configuración" & vbCrLf & "Léame", run.Form.Controls("txtInfo").Text)
