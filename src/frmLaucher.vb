@@ -209,11 +209,8 @@ Public Class frmLaucher
                 response.GetResponseStream().Close()
                 writeStream.Close()
                 'Descomprimimos el archivo
-                Dim archivoa As String
-                archivoa = strNombreArchivo
                 'Stream to read the archive.
-                Dim sZipName As String = archivoa
-                Dim fs_ = File.OpenRead(System.Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) + "\VELVERO Technology Company\ANTCLUB\Update\" & sZipName)
+                Dim fs_ = File.OpenRead(System.Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) + "\VELVERO Technology Company\ANTCLUB\Update\" & strNombreArchivo)
                 Dim zipStream = New ZipInputStream(fs_)
                 Dim wholeZipItem As ZipEntry
 
