@@ -220,13 +220,13 @@ Public Class frmLaucher
                     If wholeZipItem Is Nothing Then
                         Exit While
                     End If
-                    Dim strCarpeta As String = System.Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\VELVERO Technology Company\ANTCLUB\" & Path.GetFileName(wholeZipItem.Name)
+                    Dim strArchivo As String = System.Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\VELVERO Technology Company\ANTCLUB\" & Path.GetFileName(wholeZipItem.Name)
                     Dim streamWriter As FileStream
                     Try
-                        streamWriter = File.Create(strCarpeta)
+                        streamWriter = File.Create(strArchivo)
                     Catch exDir As DirectoryNotFoundException
-                        Directory.CreateDirectory(Path.GetDirectoryName(strCarpeta))
-                        streamWriter = File.Create(strCarpeta)
+                        Directory.CreateDirectory(Path.GetDirectoryName(strArchivo))
+                        streamWriter = File.Create(strArchivo)
                     End Try
 
                     Dim _SIZE As Integer = 2049
